@@ -61,7 +61,7 @@ Public Class Nsock
     Function StopSocket()
         If MyState = SocketStates.Bound Then
             MyState = SocketStates.NotBound
-            SendText("", "LocalHost", iLocalPort)
+            SendText("", "127.0.0.1", iLocalPort)
 
         End If
     End Function

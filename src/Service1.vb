@@ -11,7 +11,7 @@ Public Class Service1
     ''' Holds the bytes received since the last line feed. It lives across CommEvent calls because
     ''' one line can arrive in several chunks.
     ''' </summary>
-    Public BufStr As String
+    Public BufStr As String = ""
     Public oLogFile As System.IO.TextWriter
     Public objEventLog As New System.Diagnostics.EventLog
 
@@ -228,7 +228,9 @@ Public Class Service1
                 ' 13 (CR). The bytes 41 42 0D 0A in hex send "AB", and the CR is dropped.
                 If bBuf(icc).ToString("X").Equals("A") Then
                     ' A bare CR LF sends an empty datagram.
-                    udpConn.SendText(BufStr, lProps.BroadcastNet, lProps.BroadcastPort)
+                    If lProps.Broadcast Then
+                        udpConn.SendText(BufStr, lProps.BroadcastNet, lProps.BroadcastPort)
+                    End If
                     If lProps.KeepLog Then
                         oLogFile.WriteLine(BufStr)
                     End If

@@ -65,7 +65,7 @@ Public Class Rs232
         outPort.Flush()
     End Sub
 
-    ' Ends when the port is closed or the device end goes away.
+    ' Ends when the port is closed or the device end goes away, and raises nothing once closed.
     Private Sub ReadPort(ByVal oPort As Object)
         Dim stream As System.IO.FileStream = oPort
         Dim bBuf(1023) As Byte
@@ -77,7 +77,7 @@ Public Class Rs232
             Catch ex As Exception
                 iRead = 0
             End Try
-            If iRead <= 0 Then Exit Do
+            If iRead <= 0 OrElse Not stream.CanRead Then Exit Do
             _InputStream = New Byte(iRead - 1) {}
             System.Array.Copy(bBuf, _InputStream, iRead)
             RaiseEvent CommEvent(Me, EventMasks.RxChar)

@@ -1,0 +1,172 @@
+' The tests share the settings store and the ports, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs Service1 as the service host does (OnStart, OnStop), with socat playing the Caller ID device
+''' and a UdpClient listening on 127.0.0.1. Every test starts and ends with no saved settings.
+''' </summary>
+Public Class ServiceTests
+    Implements IDisposable
+
+    Const Section As String = "WhozzCalling Listener Service"
+    Dim device As Process
+    Dim devicePath As String = IO.Path.GetTempFileName()
+    Dim logPath As String = IO.Path.GetTempFileName()
+
+    Public Sub New()
+        ClearSettings()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If device IsNot Nothing Then device.Kill()
+        ClearSettings()
+    End Sub
+
+    Shared Sub ClearSettings()
+        Try
+            DeleteSetting(Section)
+        Catch ex As ArgumentException
+        End Try
+    End Sub
+
+    ' Links COM<port> in the working directory to a pseudo-terminal whose other end is devicePath.
+    Sub StartDevice(ByVal port As Integer)
+        IO.File.Delete(devicePath)
+        device = Process.Start("socat", "pty,raw,echo=0,link=COM" & port & " pty,raw,echo=0,link=" & devicePath)
+        Do Until IO.File.Exists(devicePath) AndAlso IO.File.Exists("COM" & port)
+            Threading.Thread.Sleep(50)
+        Loop
+    End Sub
+
+    Sub Type(ByVal line As String)
+        Using s As New IO.FileStream(devicePath, IO.FileMode.Open, IO.FileAccess.Write)
+            Dim b() As Byte = Text.Encoding.ASCII.GetBytes(line)
+            s.Write(b, 0, b.Length)
+        End Using
+        Threading.Thread.Sleep(300)
+    End Sub
+
+    Shared Function Start(ByVal ParamArray args() As String) As Service1
+        Start = New Service1
+        Host(Start, "OnStart", {args})
+    End Function
+
+    Shared Sub Host(ByVal svc As Service1, ByVal name As String, Optional ByVal args() As Object = Nothing)
+        GetType(Service1).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(svc, args)
+    End Sub
+
+    Shared Function Listener(ByVal port As Integer) As Net.Sockets.UdpClient
+        Listener = New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Loopback, port))
+        Listener.Client.ReceiveTimeout = 3000
+    End Function
+
+    Shared Function Receive(ByVal udp As Net.Sockets.UdpClient) As String
+        Return Text.Encoding.ASCII.GetString(udp.Receive(Nothing))
+    End Function
+
+    <Fact>
+    Sub StartRelaysEachLineByUdpAndToTheLog()
+        StartDevice(7)
+        Using udp = Listener(16701)
+            Dim svc = Start("-p", "7", "-k", "127.0.0.1", "-b", "16701", "-l", logPath, "-t", "AT")
+            Using s As New IO.FileStream(devicePath, IO.FileMode.Open, IO.FileAccess.Read)
+                Dim toggle(1) As Byte
+                Dim reading = Task.Run(Function() s.Read(toggle, 0, 1) + s.Read(toggle, 1, 1))
+                Assert.True(reading.Wait(3000))
+                Assert.Equal("AT", Text.Encoding.ASCII.GetString(toggle))
+            End Using
+
+            Type(vbCrLf)
+            Type("NMBR 555")
+            Type("1234" & vbCrLf & "NAME JOHN" & vbCrLf)
+            Assert.Equal("", Receive(udp))
+            Assert.Equal("NMBR 5551234", Receive(udp))
+            Assert.Equal("NAME JOHN", Receive(udp))
+            Host(svc, "OnStop")
+        End Using
+        Dim lines = IO.File.ReadAllLines(logPath)
+        Assert.StartsWith("Logfile started: ", lines(0))
+        Assert.Equal({"", "NMBR 5551234", "NAME JOHN"}, lines.Skip(1))
+    End Sub
+
+    <Fact>
+    Sub BroadcastOffOnlyLogs()
+        StartDevice(8)
+        Using udp = Listener(16702)
+            Dim svc = Start("-n", "-p", "8", "-k", "127.0.0.1", "-b", "16702", "-l", logPath)
+            Type("NMBR 5551234" & vbCrLf)
+            Host(svc, "OnStop")
+            Assert.Throws(Of Net.Sockets.SocketException)(Function() Receive(udp))
+        End Using
+        Assert.Equal("NMBR 5551234", IO.File.ReadAllLines(logPath).Last())
+    End Sub
+
+    <Fact>
+    Sub StopSavesTheSwitchesForLaterStarts()
+        StartDevice(9)
+        Host(Start("-p", "9", "-k", "127.0.0.1", "-b", "16703", "-l", logPath, "-t", "Z"), "OnStop")
+        Dim svc = Start()
+        Host(svc, "OnStop")
+        With svc.lProps
+            Assert.Equal({"9", "127.0.0.1", "16703", "True", logPath, "Z"}, {CStr(.ComPort), .BroadcastNet, CStr(.BroadcastPort), CStr(.KeepLog), .LogFile, .ToggleString})
+        End With
+    End Sub
+
+    <Fact>
+    Sub LaterSwitchesWin()
+        Dim svc As New Service1
+        svc.lProps = New listenerProperties
+        svc.parseArgs({"-l", "f.txt", "-x", "-n", "-p", "4"})
+        Assert.Equal("f.txt", svc.lProps.LogFile)
+        Assert.False(svc.lProps.KeepLog)
+        Assert.False(svc.lProps.Broadcast)
+        Assert.Equal(4, svc.lProps.ComPort)
+    End Sub
+
+    <Fact>
+    Sub InstallerRunsBothWays()
+        For Each phase In {"OnAfterInstall", "OnAfterUninstall"}
+            Dim info As New ProcessStartInfo("mono", "/usr/lib/mono/4.5/installutil.exe " & If(phase = "OnAfterUninstall", "/u ", "") & "WCListenerD.exe")
+            info.WorkingDirectory = IO.Path.GetDirectoryName(GetType(Service1).Assembly.Location)
+            info.UseShellExecute = False
+            info.RedirectStandardOutput = True
+            Using p = Process.Start(info)
+                Dim output = p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+                Assert.Equal(0, p.ExitCode)
+                Assert.Contains(phase, output)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Sub NsockReceivesUntilStopped()
+        Dim received As New Concurrent.ConcurrentQueue(Of String)
+        Dim receiver As New Nsock
+        AddHandler receiver.DataArrival, Sub(sData, bData, sHost, nPort) received.Enqueue(sData)
+        receiver.Bind(17001)
+        Threading.Thread.Sleep(300)
+        Dim sender As New Nsock
+        sender.SendText("one", "127.0.0.1", 17001)
+        sender.SendText("two", "127.0.0.1", 17001)
+        Threading.Thread.Sleep(300)
+        Assert.Equal({"one", "two"}, received.ToArray())
+        receiver.StopSocket()
+        Assert.Equal(Nsock.SocketStates.NotBound, receiver.State)
+    End Sub
+
+    <Fact>
+    Sub UdpbReportsSentAndFailed()
+        Dim outcome As String = ""
+        Using udp = Listener(16704)
+            Dim sender As New UDPb("127.0.0.1", 16704, "NMBR 5551234")
+            AddHandler sender.MessageSent, Sub() outcome &= "sent "
+            AddHandler sender.MessageFailed, Sub() outcome &= "failed "
+            sender.SendMessage()
+            Assert.Equal("NMBR 5551234", Receive(udp))
+            sender.BroadcastMessage = New String("x"c, 70000)
+            sender.SendMessage()
+        End Using
+        Assert.Equal("sent failed ", outcome)
+    End Sub
+End Class

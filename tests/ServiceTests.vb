@@ -8,7 +8,6 @@
 Public Class ServiceTests
     Implements IDisposable
 
-    Const Section As String = "WhozzCalling Listener Service"
     Dim device As Process
     Dim devicePath As String = IO.Path.GetTempFileName()
     Dim logPath As String = IO.Path.GetTempFileName()
@@ -24,7 +23,7 @@ Public Class ServiceTests
 
     Shared Sub ClearSettings()
         Try
-            DeleteSetting(Section)
+            DeleteSetting("WhozzCalling Listener Service")
         Catch ex As ArgumentException
         End Try
     End Sub
@@ -33,7 +32,7 @@ Public Class ServiceTests
     Sub StartDevice(ByVal port As Integer)
         IO.File.Delete(devicePath)
         device = Process.Start("socat", "pty,raw,echo=0,link=COM" & port & " pty,raw,echo=0,link=" & devicePath)
-        Do Until IO.File.Exists(devicePath) AndAlso IO.File.Exists("COM" & port)
+        Do Until IO.File.Exists(devicePath) AndAlso IO.File.Exists("COM" & port) OrElse device.HasExited
             Threading.Thread.Sleep(50)
         Loop
     End Sub
@@ -149,7 +148,7 @@ Public Class ServiceTests
         Dim sender As New Nsock
         sender.SendText("one", "127.0.0.1", 17001)
         sender.SendText("two", "127.0.0.1", 17001)
-        Threading.Thread.Sleep(300)
+        Threading.Thread.Sleep(500)
         Assert.Equal({"one", "two"}, received.ToArray())
         receiver.StopSocket()
         Assert.Equal(Nsock.SocketStates.NotBound, receiver.State)

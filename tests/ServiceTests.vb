@@ -18,6 +18,8 @@ Public Class ServiceTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If device IsNot Nothing Then device.Kill()
+        IO.File.Delete(devicePath)
+        IO.File.Delete(logPath)
         ClearSettings()
     End Sub
 

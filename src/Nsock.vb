@@ -66,28 +66,30 @@ Public Class Nsock
         End If
     End Function
     ''' <summary>
-    ''' Opens its own UdpClient, separate from the MySocket field. The state is tested only after
-    ''' each Receive returns. DataArrival handlers run on this thread.
+    ''' Opens its own UdpClient, separate from the MySocket field, and closes it when the loop ends
+    ''' or the thread is aborted. The state is tested only after each Receive returns.
+    ''' DataArrival handlers run on this thread.
     ''' </summary>
     Private Sub GetData()
-        Dim MySocket As New System.Net.Sockets.UdpClient(iLocalPort)
+        Using MySocket As New System.Net.Sockets.UdpClient(iLocalPort)
 
 
-        Dim ReceivedData As Byte()
+            Dim ReceivedData As Byte()
 
-        Dim sData As String
+            Dim sData As String
 
-        Dim RemoteEP As New System.Net.IPEndPoint(System.Net.IPAddress.Any, 0)
+            Dim RemoteEP As New System.Net.IPEndPoint(System.Net.IPAddress.Any, 0)
 
-        While MyState = SocketStates.Bound
+            While MyState = SocketStates.Bound
 
-            ReceivedData = MySocket.Receive(RemoteEP)
+                ReceivedData = MySocket.Receive(RemoteEP)
 
-            sData = System.Text.Encoding.ASCII.GetString(ReceivedData)
+                sData = System.Text.Encoding.ASCII.GetString(ReceivedData)
 
-            RaiseEvent DataArrival(sData, ReceivedData, RemoteEP.Address.ToString, RemoteEP.Port)
+                RaiseEvent DataArrival(sData, ReceivedData, RemoteEP.Address.ToString, RemoteEP.Port)
 
-        End While
+            End While
+        End Using
 
     End Sub
 

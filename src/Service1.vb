@@ -103,6 +103,10 @@ Public Class Service1
             oLogFile.WriteLine("Logfile started: " & Now.ToString)
         End If
 
+        ' Made before the port opens, because a line can arrive as soon as events are enabled.
+        ' Bind is never called here, so no receive thread starts and udpConn is used only to send.
+        udpConn = New Nsock
+
         serialConn = New Rs232
 
         ' A port that cannot be opened is only reported to the event log, and start-up continues.
@@ -137,16 +141,13 @@ Public Class Service1
         End Try
 
         ' Sent one character at a time with 50 ms between them, so a 4-character string takes
-        ' about 200 ms.
-        If lProps.ToggleString.Length > 0 Then
+        ' about 200 ms. Nothing is sent when the port did not open.
+        If lProps.ToggleString.Length > 0 AndAlso serialConn.IsOpen Then
             For icC = 0 To lProps.ToggleString.Length - 1
                 serialConn.Write(lProps.ToggleString.Substring(icC, 1))
                 System.Threading.Thread.Sleep(50)
             Next
         End If
-
-        ' Bind is never called here, so no receive thread starts and udpConn is used only to send.
-        udpConn = New Nsock
     End Sub
 
     Protected Overrides Sub OnStop()

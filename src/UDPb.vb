@@ -9,17 +9,14 @@ Public Class UDPb
     'these are the properties
     'We need to be able to get
     Public Property NetIPAddress As String
-    ''' <summary>
-    ''' Port is a Short, so it cannot hold values above 32767.
-    ''' </summary>
-    Public Property Port As Short
+    Public Property Port As Integer
     Public Property BroadcastMessage As String
     'This is the client that will do the
-    'work for us
-    Dim myClient As New Net.Sockets.UdpClient
+    'work for us, broadcasts included
+    Dim myClient As New Net.Sockets.UdpClient With {.EnableBroadcast = True}
 
     Dim _Info() As Byte
-    Public Sub New(ByVal IP_Address As String, ByVal PortNumber As Short, ByVal Msg As String)
+    Public Sub New(ByVal IP_Address As String, ByVal PortNumber As Integer, ByVal Msg As String)
         NetIPAddress = IP_Address
         Port = PortNumber
         BroadcastMessage = Msg
@@ -27,7 +24,7 @@ Public Class UDPb
     ''' <summary>
     ''' Leaves BroadcastMessage as Nothing; set it before SendMessage.
     ''' </summary>
-    Public Sub New(ByVal IP_Address As String, ByVal PortNumber As Short)
+    Public Sub New(ByVal IP_Address As String, ByVal PortNumber As Integer)
         NetIPAddress = IP_Address
         Port = PortNumber
         'there is no message assingned        

@@ -9,6 +9,7 @@ Public Class ServiceTests
     Implements IDisposable
 
     Dim device As Process
+    Dim comLink As String
     Dim devicePath As String = IO.Path.GetTempFileName()
     Dim logPath As String = IO.Path.GetTempFileName()
 
@@ -17,7 +18,10 @@ Public Class ServiceTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If device IsNot Nothing Then device.Kill()
+        If device IsNot Nothing Then
+            device.Kill()
+            IO.File.Delete(comLink)
+        End If
         IO.File.Delete(devicePath)
         IO.File.Delete(logPath)
         ClearSettings()
@@ -32,15 +36,17 @@ Public Class ServiceTests
 
     ' Links COM<port> in the working directory to a pseudo-terminal whose other end is devicePath.
     Sub StartDevice(ByVal port As Integer)
+        comLink = "COM" & port
         IO.File.Delete(devicePath)
-        device = Process.Start("socat", "pty,raw,echo=0,link=COM" & port & " pty,raw,echo=0,link=" & devicePath)
-        Do Until IO.File.Exists(devicePath) AndAlso IO.File.Exists("COM" & port) OrElse device.HasExited
+        IO.File.Delete(comLink)
+        device = Process.Start("socat", "pty,raw,echo=0,link=" & comLink & " pty,raw,echo=0,link=" & devicePath)
+        Do Until IO.File.Exists(devicePath) AndAlso IO.File.Exists(comLink) OrElse device.HasExited
             Threading.Thread.Sleep(50)
         Loop
     End Sub
 
     Sub Type(ByVal line As String)
-        Using s As New IO.FileStream(devicePath, IO.FileMode.Open, IO.FileAccess.Write)
+        Using s As New IO.FileStream(devicePath, IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.Read)
             Dim b() As Byte = Text.Encoding.ASCII.GetBytes(line)
             s.Write(b, 0, b.Length)
         End Using
@@ -68,18 +74,24 @@ Public Class ServiceTests
     <Fact>
     Sub StartRelaysEachLineByUdpAndToTheLog()
         StartDevice(7)
-        Using udp = Listener(16701)
-            Dim svc = Start("-p", "7", "-k", "127.0.0.1", "-b", "16701", "-l", logPath, "-t", "AT")
-            Using s As New IO.FileStream(devicePath, IO.FileMode.Open, IO.FileAccess.Read)
-                Dim toggle(1) As Byte
-                Dim reading = Task.Run(Function() s.Read(toggle, 0, 1) + s.Read(toggle, 1, 1))
-                Assert.True(reading.Wait(3000))
-                Assert.Equal("AT", Text.Encoding.ASCII.GetString(toggle))
+        ' The UDP port is above 32767.
+        Using udp = Listener(61701)
+            Dim starting = Task.Run(Function() Start("-p", "7", "-k", "127.0.0.1", "-b", "61701", "-l", logPath, "-t", "ATZ"))
+            Using s As New IO.FileStream(devicePath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Write)
+                Dim toggle(2) As Byte
+                Assert.True(Task.Run(Function() s.Read(toggle, 0, 1)).Wait(3000))
+                ' The device answers while the rest of the toggle string is still being sent.
+                Type("OK" & vbCrLf)
+                Assert.True(Task.Run(Function() s.Read(toggle, 1, 1) + s.Read(toggle, 2, 1)).Wait(3000))
+                Assert.Equal("ATZ", Text.Encoding.ASCII.GetString(toggle))
             End Using
+            Assert.True(starting.Wait(3000))
+            Dim svc = starting.Result
 
             Type(vbCrLf)
             Type("NMBR 555")
             Type("1234" & vbCrLf & "NAME JOHN" & vbCrLf)
+            Assert.Equal("OK", Receive(udp))
             Assert.Equal("", Receive(udp))
             Assert.Equal("NMBR 5551234", Receive(udp))
             Assert.Equal("NAME JOHN", Receive(udp))
@@ -87,7 +99,7 @@ Public Class ServiceTests
         End Using
         Dim lines = IO.File.ReadAllLines(logPath)
         Assert.StartsWith("Logfile started: ", lines(0))
-        Assert.Equal({"", "NMBR 5551234", "NAME JOHN"}, lines.Skip(1))
+        Assert.Equal({"OK", "", "NMBR 5551234", "NAME JOHN"}, lines.Skip(1))
     End Sub
 
     <Fact>
@@ -103,8 +115,8 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Sub StopSavesTheSwitchesForLaterStarts()
-        StartDevice(9)
+    Sub StartGoesOnWithoutThePortAndStopSavesTheSwitches()
+        ' No device is linked as COM9, yet the toggle string is set.
         Host(Start("-p", "9", "-k", "127.0.0.1", "-b", "16703", "-l", logPath, "-t", "Z"), "OnStop")
         Dim svc = Start()
         Host(svc, "OnStop")
@@ -165,6 +177,9 @@ Public Class ServiceTests
             AddHandler sender.MessageFailed, Sub() outcome &= "failed "
             sender.SendMessage()
             Assert.Equal("NMBR 5551234", Receive(udp))
+            ' Broadcast is enabled, so the default address 255.255.255.255 is not refused.
+            Dim client As Net.Sockets.UdpClient = GetType(UDPb).GetField("myClient", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(sender)
+            Assert.True(client.EnableBroadcast)
             sender.BroadcastMessage = New String("x"c, 70000)
             sender.SendMessage()
         End Using

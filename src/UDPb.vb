@@ -48,9 +48,6 @@ Public Class UDPb
             myClient.Send(_Info, _Info.Length, epServer)
             RaiseEvent MessageSent()
         Catch ex As Net.Sockets.SocketException
-            'Get the error
-            Dim se As Net.Sockets.SocketException
-            se = ex
             RaiseEvent MessageFailed()
         End Try
         Finalize()

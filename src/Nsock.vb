@@ -35,8 +35,8 @@ Public Class Nsock
     ''' </summary>
     Dim MyState As SocketStates
     Dim bcast As UDPb
-    Function SendText(ByVal sValue As String, ByVal sRemoteHost As String, ByVal sRemotePort As System.Int32)
-        bcast = New UDPb(sRemoteHost, sRemotePort, sValue)
+    Function SendText(ByVal sValue As String, ByVal sRemoteHost As String, ByVal nRemotePort As Integer)
+        bcast = New UDPb(sRemoteHost, nRemotePort, sValue)
         bcast.SendMessage()
     End Function
     ''' <summary>
@@ -49,9 +49,9 @@ Public Class Nsock
     ''' A nonzero argument replaces LocalPort and 0 keeps the current one. Set the port before the
     ''' first Bind, because GetData opens its socket on iLocalPort when the thread starts.
     ''' </summary>
-    Function Bind(Optional ByVal nLocalPort1 As Integer = 0)
-        If nLocalPort1 <> 0 Then
-            iLocalPort = nLocalPort1
+    Function Bind(Optional ByVal nLocalPort As Integer = 0)
+        If nLocalPort <> 0 Then
+            iLocalPort = nLocalPort
         End If
         If MyState = SocketStates.NotBound Then
             MyState = SocketStates.Bound

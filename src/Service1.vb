@@ -90,7 +90,7 @@ Public Class Service1
                 System.Diagnostics.EventLog.CreateEventSource( _
                     "WhozzCallingService", "WhozzCalling Log")
             End If
-            mEventMsg = New String("***WhozzCalling LIstener Service Started***" & vbCrLf & "Version " & Me.lProps.Version & vbCrLf & "Logging: " & Me.lProps.KeepLog & vbCrLf & "LogFile: " & Me.lProps.LogFile & vbCrLf & "Broadcast: " & Me.lProps.Broadcast & vbCrLf & "Broadcast: " & Me.lProps.BroadcastNet & ":" & Me.lProps.BroadcastPort & vbCrLf & "Com Port: " & Me.lProps.ComPort & vbCrLf & "ToggleString: " & Me.lProps.ToggleString & vbCrLf)
+            mEventMsg = "***WhozzCalling LIstener Service Started***" & vbCrLf & "Version " & Me.lProps.Version & vbCrLf & "Logging: " & Me.lProps.KeepLog & vbCrLf & "LogFile: " & Me.lProps.LogFile & vbCrLf & "Broadcast: " & Me.lProps.Broadcast & vbCrLf & "Broadcast: " & Me.lProps.BroadcastNet & ":" & Me.lProps.BroadcastPort & vbCrLf & "Com Port: " & Me.lProps.ComPort & vbCrLf & "ToggleString: " & Me.lProps.ToggleString & vbCrLf
 
             objEventLog.Source = "WhozzCallingService"
             objEventLog.WriteEntry(mEventMsg)
@@ -220,8 +220,8 @@ Public Class Service1
         Dim bBuf() As Byte
         Dim icc As Integer
 
-        ' Only masks with the lowest bit set are handled.
-        If (Mask And 1) > 0 Then
+        ' Only masks with RxChar set are handled.
+        If (Mask And Rs232.EventMasks.RxChar) > 0 Then
             bBuf = source.InputStream
 
             For icc = 0 To bBuf.Length - 1
